@@ -2,6 +2,8 @@ using System;
 using System.Text;
 using System.Runtime.InteropServices; 
 
+[module: DefaultCharSet(CharSet.Unicode)]
+
 /// <summary>
 /// Wraps Windows CE registry calls from CoreDLL. Every value helper works under one hive handle and
 /// reports failure as false rather than throwing.

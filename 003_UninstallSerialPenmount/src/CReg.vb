@@ -1,4 +1,5 @@
 Imports System.Runtime.InteropServices
+<Module: DefaultCharSet(CharSet.Unicode)>
 ''' <summary>
 ''' Registry class
 ''' </summary>
