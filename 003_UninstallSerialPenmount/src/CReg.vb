@@ -13,7 +13,7 @@ Public Class CReg
     Public Const ERROR_SUCCESS As Int32 = 0
     Public Shared HKCR As IntPtr
     Public Shared HKCU As IntPtr
-    Public Shared HKLM As IntPtr
+    Public Shared HKLM As IntPtr = intPtrkeyName("HKLM")
     Public Shared HKU As IntPtr
     ' The CreateKeyEx function creates the specified registry key.
     <DllImport("coredll.dll", SetLastError:=True)> _
