@@ -480,7 +480,7 @@ static const WCHAR ACTIVE[] = { 'D','r','i','v','e','r','s','\\','A','c','t','i'
 intptr_t ActivateDevice(const WCHAR *lpszDevKey, DWORD dwClientInfo)
 {
     char *key = key_dir(HKEY_LOCAL_MACHINE, lpszDevKey), *active = key_dir(HKEY_LOCAL_MACHINE, ACTIVE), *d, *prefix;
-    char *path = utf8_of(lpszDevKey, (size_t)-1), text[64];
+    char *path = utf8_of(lpszDevKey, (size_t)-1), text[64], number[16];
     Values vs;
     Value *v;
     int n = 0;
@@ -491,13 +491,13 @@ intptr_t ActivateDevice(const WCHAR *lpszDevKey, DWORD dwClientInfo)
         prefix = v ? xml_unescape(v->text, strlen(v->text)) : strdup("");
         d = malloc(strlen(active) + 16);
         do sprintf(d, "%s/%02d", active, ++n); while (is_dir(d));
-        if (make_dirs(d)) {
-            put_value(d, "Key", "string", xml_escape(path));
-            snprintf(text, sizeof text, "%.40s%d:", prefix, int_value(&vs, "Index", 1));
-            put_value(d, "Name", "string", xml_escape(text));
-            sprintf(text, "%d", n);
-            put_value(d, "Hnd", "int", strdup(text));
-        } else n = 0;
+        snprintf(text, sizeof text, "%.40s%d:", prefix, int_value(&vs, "Index", 1));
+        sprintf(number, "%d", n);
+        Value entries[] = { { "Key", "string", xml_escape(path) }, { "Name", "string", xml_escape(text) }, { "Hnd", "int", number } };
+        Values active_values = { entries, 3 };
+        if (!make_dirs(d) || save_values(d, &active_values)) n = 0;
+        free(entries[0].text);
+        free(entries[1].text);
         free(d);
         free(prefix);
         free_values(&vs);
