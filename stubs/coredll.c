@@ -138,6 +138,14 @@ static char *key_dir(intptr_t h, const WCHAR *sub)
     return d;
 }
 
+/* The path of the entry name in folder d. */
+static char *child(const char *d, const char *name)
+{
+    char *path = malloc(strlen(d) + strlen(name) + 2);
+    sprintf(path, "%s/%s", d, name);
+    return path;
+}
+
 static int is_dir(const char *d)
 {
     struct stat st;
@@ -176,8 +184,7 @@ static int subkeys(const char *d, struct dirent ***list)
     int n = scandir(d, &all, NULL, alphasort), i, k = 0;
     char *path;
     for (i = 0; i < n; i++) {
-        path = malloc(strlen(d) + strlen(all[i]->d_name) + 2);
-        sprintf(path, "%s/%s", d, all[i]->d_name);
+        path = child(d, all[i]->d_name);
         if (strcmp(all[i]->d_name, ".") && strcmp(all[i]->d_name, "..") && is_dir(path)) all[k++] = all[i];
         else free(all[i]);
         free(path);
@@ -211,12 +218,11 @@ static char *attr(const char *tag, const char *end, const char *key)
 
 static void load_values(const char *d, Values *vs)
 {
-    char *file = malloc(strlen(d) + 12), *xml = NULL, *p;
+    char *file = child(d, "values.xml"), *xml = NULL, *p;
     FILE *f;
     long len;
     vs->v = NULL;
     vs->n = 0;
-    sprintf(file, "%s/values.xml", d);
     f = fopen(file, "rb");
     free(file);
     if (!f) return;
@@ -247,10 +253,9 @@ static void load_values(const char *d, Values *vs)
 
 static LONG save_values(const char *d, Values *vs)
 {
-    char *file = malloc(strlen(d) + 12), *name;
+    char *file = child(d, "values.xml"), *name;
     FILE *f;
     int i;
-    sprintf(file, "%s/values.xml", d);
     f = fopen(file, "w");
     free(file);
     if (!f) return ERROR_ACCESS_DENIED;
@@ -516,8 +521,7 @@ int DeactivateDevice(intptr_t hDevice)
     Values vs;
     int n = subkeys(active, &list), i, found = 0;
     for (i = 0; i < n && !found; i++) {
-        d = malloc(strlen(active) + strlen(list[i]->d_name) + 2);
-        sprintf(d, "%s/%s", active, list[i]->d_name);
+        d = child(active, list[i]->d_name);
         load_values(d, &vs);
         found = int_value(&vs, "Hnd", 0) == hDevice && hDevice;
         if (found) nftw(d, remove_entry, 16, FTW_DEPTH | FTW_PHYS);
