@@ -68,11 +68,16 @@ public class SendToCOMTests
     }
 
     [Fact]
-    public void Start_WithNoStoredPort_SelectsNothing()
+    public void Start_WithNoStoredPort_SelectsNothing_AndSetWritesNothing()
     {
         StorePort(null);
         ComboBox port;
-        using (Open(out port)) Assert.Equal(-1, port.SelectedIndex);
+        using (frmSendToCOM form = Open(out port))
+        {
+            Assert.Equal(-1, port.SelectedIndex);
+            ((Button)form.Controls.Find("btOpenCOM", true)[0]).PerformClick();
+        }
+        Assert.Null(ReadPort());
     }
 
     [Fact]

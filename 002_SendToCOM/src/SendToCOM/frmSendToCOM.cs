@@ -33,7 +33,9 @@ namespace SendToCOM
 
         private void btOpenCOM_Click(object sender, EventArgs e)
         {
-            int port = Convert.ToInt32(cmbPort.Text);
+            int port;
+            // With no port chosen or typed, Set does nothing.
+            if (!int.TryParse(cmbPort.Text, out port)) return;
             // The value is written before the prompt. Answering No keeps it in the registry but
             // skips the flush.
             CReg.UtilRegistry.SetValue("Drivers\\BuiltIn\\PM6000S", "Port", port);
