@@ -176,8 +176,8 @@ public class CReg
 		/// </summary>
 		public static IntPtr hkeyHive = new IntPtr(unchecked((int)HKEY.HKEY_LOCAL_MACHINE));
 		/// <summary>
-		/// Shared by every helper. Each call opens a key into it and closes it only on the path
-		/// that returns true.
+		/// Shared by every helper. Each call opens a key into it; the reads close it on every
+		/// path after the open, the writes only on the path that returns true.
 		/// </summary>
 		static IntPtr hkeyCurrent;
 		static REGDISP regdispResult;
@@ -225,6 +225,7 @@ public class CReg
 			lngResult = RegQueryValueEx(hkeyCurrent, strValueName, 0, ref RegType, strData, ref strSize);
 			if (lngResult != 0)
 			{
+				RegCloseKey(hkeyCurrent);
 				return false;
 			}
 			lngResult = RegCloseKey(hkeyCurrent);
@@ -256,6 +257,7 @@ public class CReg
 			lngResult = RegQueryValueEx(hkeyCurrent, strValueName, 0, ref RegType, ref intValue, ref lngTemp);
 			if (lngResult != 0)
 			{
+				RegCloseKey(hkeyCurrent);
 				return false;
 			}
 			lngResult = RegCloseKey(hkeyCurrent);
@@ -292,9 +294,9 @@ public class CReg
 			{
 				return false;
 			}
-			// Byte count is two per UTF-16 character plus one. For example, "12" passes 5.
+			// Byte count is two per UTF-16 character, terminator included. For example, "12" passes 6.
 			lngResult = RegSetValueEx(hkeyCurrent, strValueName, 0, REGTYPE.REG_SZ, strValue, 
-				strValue.Length*2+1);
+				(strValue.Length+1)*2);
 			if (lngResult != 0)
 			{
 				return false;
