@@ -237,7 +237,7 @@ Public Class CReg
             ' Return the string, taking everything to byteBufferSize 
             ' minus one the trailing zero to avoid double zeros.
             stringResult = System.Text.Encoding.Unicode.GetString( _
-                data, 0, byteBufferSize - 2)
+                data, 0, Math.Max(byteBufferSize - 2, 0))
             Return 0
         Finally
             ' Close the key, if it is open.
@@ -322,28 +322,29 @@ Public Class CReg
             If ERROR_SUCCESS <> ret Then Return ret
 
             ' Get at most 50 subkeys.
-            Dim byteCount As Int32 = 200 ' Size of the name buffer in bytes.
+            Dim byteCount As Int32 = 100 ' Size of the name buffer in characters.
             Dim encoder As System.Text.Encoding = _
                  System.Text.Encoding.Unicode
 
 
-            ' byteBuff(200) is 201 bytes; byteCount offers 200 of them to the call.
+            ' byteBuff(200) is 201 bytes; byteCount offers the call 100 UTF-16 characters, 200 of them.
             Dim byteBuff(200) As Byte
             While index < 50
                 ret = CReg.RegEnumKeyEx(hResults, _
                      index, byteBuff, byteCount, 0, 0, 0, 0)
                 If ERROR_SUCCESS = ret Then
-                    strName(index) = encoder.GetString(byteBuff, 0, byteBuff.Length)
+                    strName(index) = encoder.GetString(byteBuff, 0, byteCount * 2)
                     index = index + 1
                     intStep = byteBuff.Length
-                    ' The call overwrites byteCount with the length of the name it returned, so it
-                    ' must be reset before the next index.
-                    byteCount = 200  ' Next key, max.
+                    ' The call overwrites byteCount with the length in characters of the name it
+                    ' returned, so it must be reset before the next index.
+                    byteCount = 100  ' Next key, max.
                 Else
                     ' Return the number of subkeys found.
                     Return index
                 End If
             End While
+            Return index
         Finally
             ' Close the key, if it is open.
             If IntPtr.Zero.ToInt32 <> hResults.ToInt32 Then CReg.RegCloseKey(hResults)

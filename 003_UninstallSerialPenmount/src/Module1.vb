@@ -56,17 +56,16 @@ Module Module1
                 Directory.Delete(strPath, True)
             End If
 
-            ' Parent folders are removed only when they hold no subfolders, and only after the
-            ' PenMount folder below them is gone, so other subfolders survive. A parent that still
-            ' holds files makes Delete throw, and the Catch then skips every later step.
+            ' Parent folders are removed only when they are empty, and only after the PenMount
+            ' folder below them is gone, so other subfolders and files survive.
             If Directory.Exists(strSRDriver) = True Then
-                If Directory.GetDirectories(strSRDriver).Length = 0 Then
+                If Directory.GetFileSystemEntries(strSRDriver).Length = 0 Then
                     Directory.Delete(strSRDriver)
                 End If
             End If
 
             If Directory.Exists(strDrivers) = True Then
-                If Directory.GetDirectories(strDrivers).Length = 0 Then
+                If Directory.GetFileSystemEntries(strDrivers).Length = 0 Then
                     Directory.Delete(strDrivers)
                 End If
             End If
@@ -97,24 +96,26 @@ Module Module1
 
         Try
 
-            ' If PM6000S is missing, OpenSubKey returns Nothing and the next line throws; the
-            ' Catch then skips the key deletions below as well.
+            ' If PM6000S is missing, OpenSubKey returns Nothing and only the key deletions below
+            ' are done.
             RK = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("Drivers\\" & "Builtin\\" & "PM6000S", True)
 
-            strNames = RK.GetValueNames()
-            nItems = strNames.Length
+            If RK IsNot Nothing Then
+                strNames = RK.GetValueNames()
+                nItems = strNames.Length
 
-            ' All values are removed but the PM6000S key itself stays. Each delete has its own
-            ' Try, so one failing value does not stop the rest.
-            For i = 0 To nItems - 1
-                Try
-                    RK.DeleteValue(strNames(i))
-                Catch ex As Exception
-                    Console.WriteLine(ex.Message)
-                End Try
-            Next
+                ' All values are removed but the PM6000S key itself stays. Each delete has its own
+                ' Try, so one failing value does not stop the rest.
+                For i = 0 To nItems - 1
+                    Try
+                        RK.DeleteValue(strNames(i))
+                    Catch ex As Exception
+                        Console.WriteLine(ex.Message)
+                    End Try
+                Next
 
-            RK.Close()
+                RK.Close()
+            End If
 
             ' Calibrate goes before its parent Software\PenMount so the parent has no subkey left
             ' when it is deleted.
@@ -167,7 +168,7 @@ Module Module1
         Dim iRet As Integer
         Dim strName() As String
         Dim str As String
-        Dim sw As StreamWriter
+        Dim sw As StreamWriter = Nothing
         strKeyPath = "Drivers\Active"
         ptr = New IntPtr
         ReDim strName(50)
@@ -182,9 +183,10 @@ Module Module1
                 sw.WriteLine("No EnumKey or Fail")
             Else
                 For i = 1 To iRet
+                    str = ""
                     CReg.GetStringValue(CReg.HKLM, strKeyPath + "\" + strName(i - 1), "Name", str)
                     ' Matches on a substring of the active key's Name value. If GetStringValue
-                    ' fails, str stays Nothing, IndexOf throws and the Catch ends the whole scan.
+                    ' fails, str stays empty and the key is passed over.
                     If str.IndexOf(name) >= 0 Then
                         CReg.UnLoadDriver(strKeyPath + "\" + strName(i - 1))
                     End If
@@ -192,8 +194,9 @@ Module Module1
                 Next
             End If
             sw.Flush()
-            sw.Close()
         Catch ex As Exception
+        Finally
+            If sw IsNot Nothing Then sw.Close()
         End Try
 
     End Sub

@@ -175,12 +175,21 @@ Public Class UninstallTests
     End Sub
 
     <Fact>
-    Public Sub CReg_EnumKey_CountsTheSubkeys()
+    Public Sub DeActiveDevice_PassesOverAnActiveKeyWithoutName()
+        Registry.LocalMachine.CreateSubKey("Drivers\Active\00").Close()
+        PrepareDevice()
+        Module1.DeActiveDevice("SRM")
+        Assert.Equal({Nothing, "COM1:"}, ActiveDriverNames())
+    End Sub
+
+    <Fact>
+    Public Sub CReg_EnumKey_ListsTheSubkeyNames_UpToOneTooLongForItsBuffer()
         Dim names(50) As String
-        For Each subkey As String In {"A", "B", "C"}
+        For Each subkey As String In {"a", "bb", "c", New String("l"c, 120)}
             CReg.CreateKey(CReg.HKLM, "Drivers\Test\" & subkey)
         Next
         Assert.Equal(3, CReg.EnumKey(CReg.HKLM, "Drivers\Test", names))
+        Assert.Equal({"a", "bb", "c"}, names.Take(3))
     End Sub
 
     <Fact>
