@@ -327,7 +327,7 @@ Public Class CReg
                  System.Text.Encoding.Unicode
 
 
-            ' byteBuff(200) is 201 bytes; byteCount offers the call 100 UTF-16 characters, 200 of them.
+            ' byteBuff(200) is 201 bytes, room for the 100 UTF-16 characters that byteCount offers the call.
             Dim byteBuff(200) As Byte
             While index < 50
                 ret = CReg.RegEnumKeyEx(hResults, _
