@@ -74,7 +74,7 @@ Public Class CReg
     Private Shared Function RegEnumKeyEx(ByVal hkey As IntPtr, _
         ByVal dwIndex As Int32, ByVal lpName() As Byte, ByRef lpcbName As Int32, _
         ByVal lpReserved As Int32, ByVal lpClass As String, ByRef lpcbClass As Int32, _
-        ByVal ByVallpftLastWriteTime As Int32) As Int32
+        ByVal lpftLastWriteTime As Int32) As Int32
     End Function
 
     <DllImport("coredll.dll", SetLastError:=True)> _
@@ -238,7 +238,7 @@ Public Class CReg
             ' minus one the trailing zero to avoid double zeros.
             stringResult = System.Text.Encoding.Unicode.GetString( _
                 data, 0, Math.Max(byteBufferSize - 2, 0))
-            Return 0
+            Return ERROR_SUCCESS
         Finally
             ' Close the key, if it is open.
             If IntPtr.Zero.ToInt32 <> hResults.ToInt32 Then CReg.RegCloseKey(hResults)
@@ -276,7 +276,7 @@ Public Class CReg
             If ERROR_SUCCESS <> ret Then Return ret
 
             dwordResult = BitConverter.ToInt32(data, 0)
-            Return 0
+            Return ERROR_SUCCESS
         Finally
             ' Close the key, if it is open.
             If IntPtr.Zero.ToInt32 <> hResults.ToInt32 Then CReg.RegCloseKey(hResults)
@@ -378,7 +378,7 @@ Public Class CReg
             Dim bFlag As Boolean
             Dim nHnd As Integer
             ' A missing or unreadable Hnd value leaves the driver running without any message.
-            If CReg.GetDWORDValue(CReg.HKLM, strKeyPath, "Hnd", nHnd) = 0 Then
+            If CReg.GetDWORDValue(CReg.HKLM, strKeyPath, "Hnd", nHnd) = ERROR_SUCCESS Then
                 ptr = New IntPtr(nHnd)
                 bFlag = CReg.DeactivateDevice(ptr)
                 If bFlag = False Then
