@@ -359,7 +359,6 @@ Public Class CReg
 
         Try
             Dim ptr As IntPtr
-            ptr = New IntPtr
 
             ptr = CReg.ActivateDevice(strKeyPath, 0)
             Return ptr.ToInt32

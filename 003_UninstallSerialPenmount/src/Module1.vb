@@ -139,15 +139,8 @@ Module Module1
     Public Sub ActiveDevice()
         Dim strKeyPath As String
         Dim bFlag As Int32
-        Dim ptr As IntPtr
-        Dim strName() As String
-        Dim iRet As Int32
 
         strKeyPath = "Drivers\BuiltOut"
-
-        ptr = New IntPtr
-
-        ReDim strName(50)
 
         Try
             bFlag = CReg.LoadDriver(strKeyPath + "\OHCI")
@@ -163,14 +156,12 @@ Module Module1
 
     Public Sub DeActiveDevice(ByVal name As String)
         Dim strKeyPath As String
-        Dim ptr As IntPtr
         Dim i As Integer
         Dim iRet As Integer
         Dim strName() As String
         Dim str As String
         Dim sw As StreamWriter = Nothing
         strKeyPath = "Drivers\Active"
-        ptr = New IntPtr
         ReDim strName(50)
 
         Try
