@@ -338,7 +338,7 @@ public class CReg
 		public static bool SetValue(string strKeyName, string strValueName, bool boolValue)
 		{
 			// true is stored as 1 and false as 0.
-			return SetValue(strKeyName, strValueName, (int)Convert.ToInt16(boolValue));
+			return SetValue(strKeyName, strValueName, Convert.ToInt16(boolValue));
 		}
 
 	}
